@@ -1,5 +1,5 @@
 Imports Fennoren.Web.Help.Helper
-Imports Fennoren.Shopaid.Interfaces.IBillPrint
+Imports Fennoren.Shopaid.Interfaces
 Imports Fennoren.Web.Util4BillPrint.BillPrintHelper
 Imports Fennoren.Web.Bill.BillHelper
 Imports System.IO
