@@ -19,8 +19,8 @@ Namespace Web.Util4BillPrint
         ''' The store's option of that key, "" when the store has none.
         ''' </summary>
         Public Shared Function GetOptionValue4ParamKey(ByVal paramKey As String, ByVal storeCode As Integer, ByVal con As DbConnection, Optional ByVal trans As DbTransaction = Nothing) As String
-            Return CStr(Helper.ExecuteScalar(con, "SELECT OptionValue FROM StoreOptions WHERE ParamKey = @ParamKey AND StoreCode = @StoreCode",
-                New Hashtable From {{"ParamKey", paramKey}, {"StoreCode", storeCode}}, trans))
+            Return "" & Helper.ExecuteScalar(con, "SELECT OptionValue FROM StoreOptions WHERE ParamKey = @ParamKey AND StoreCode = @StoreCode",
+                New Hashtable From {{"ParamKey", paramKey}, {"StoreCode", storeCode}}, trans)
         End Function
 
     End Class
