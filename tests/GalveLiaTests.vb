@@ -69,9 +69,9 @@ Public Class GalveLiaTests
     Public Sub PrintsWalkInBillWithClientNameAndPlainInvoice()
         Execute(92, "DELETE FROM Client; INSERT INTO Client VALUES ('Fennoren Retail');
             INSERT INTO Stores (StoreCode, Address1) VALUES (92, 'Harbour Road');
-            INSERT INTO Bills VALUES (92, '2014-11-28', 'T', 2, '18:40', 0, '', 1, 0, 0, 30, 0);
-            INSERT INTO BillLines VALUES (92, '2014-11-28', 'T', 2, 1, 'Milk', 3, 10, 0, 0, 30);
-            INSERT INTO BillPayments VALUES (92, '2014-11-28', 'T', 2, 1, 'Cash', 20), (92, '2014-11-28', 'T', 2, 2, 'Credit', 10);")
+            INSERT INTO Bills VALUES (92, '2014-11-28', 'T', 2, '18:40', 0, '', 2, 0, 0, 25, 0);
+            INSERT INTO BillLines VALUES (92, '2014-11-28', 'T', 2, 1, 'Milk', 3, 10, 0, 0, 30), (92, '2014-11-28', 'T', 2, 2, 'Bottle', -1, 5, 0, 0, -5);
+            INSERT INTO BillPayments VALUES (92, '2014-11-28', 'T', 2, 1, 'Cash', 15), (92, '2014-11-28', 'T', 2, 2, 'Credit', 10);")
         Dim text As String = Nothing
 
         Assert.Equal("1", Print(92, 2, "Bill", text))
@@ -81,6 +81,8 @@ Public Class GalveLiaTests
         Assert.DoesNotContain("Name      :", text)
         Assert.DoesNotContain("Mobile No", text)
         Assert.DoesNotContain("Avail.Points", text)
+        Assert.Contains("Bottle        -1.00     5.00   0.00    -5.00", text)
+        Assert.Contains("Total :        30.00", text)
         Assert.Contains("Credit :        10.00", text)
         Assert.DoesNotContain(Chr(27) & Chr(105), text)
     End Sub
