@@ -4,11 +4,13 @@ Imports Xunit
 
 ''' <summary>
 ''' Prints bills of 28-11-2014, series T, through BillFormatFactory.PlugFormat("GalveLia"), in the
-''' database that start.sh sets up. Each test first replaces the rows of its own store.
+''' database that start.sh sets up. Each test first replaces the rows of its own store, and prints
+''' through one instance.
 ''' </summary>
 Public Class GalveLiaTests
 
     Private ReadOnly FilePath As String = Path.Combine(Path.GetTempPath(), "fennoren-bills")
+    Private ReadOnly Frmt As Fennoren.Shopaid.Interfaces.IBillPrint = BillFormatFactory.PlugFormat("GalveLia")
 
     Private Shared Sub Execute(ByVal storeCode As Integer, ByVal sql As String)
         Using con = Fennoren.Web.Help.Helper.GetConnection()
@@ -27,7 +29,7 @@ Public Class GalveLiaTests
     End Sub
 
     Private Function Print(ByVal storeCode As Integer, ByVal number As Integer, ByVal type As String, ByRef text As String) As Object
-        Dim frmt = BillFormatFactory.PlugFormat("GalveLia")
+        Dim frmt = Me.Frmt
         frmt.StoreCode = storeCode
         frmt.TransactionDate = #11/28/2014#
         frmt.TransactionSeries = "T"
@@ -90,10 +92,14 @@ Public Class GalveLiaTests
     <Fact>
     Public Sub ReportsFailuresAsText()
         Execute(93, "DELETE FROM Customers WHERE CustomerCode = 999;
-            INSERT INTO Bills VALUES (93, '2014-11-28', 'T', 3, '12:00', 999, '', 0, 0, 0, 0, 0);")
+            INSERT INTO Bills VALUES (93, '2014-11-28', 'T', 3, '12:00', 999, '', 0, 0, 0, 0, 0), (93, '2014-11-28', 'T', 5, '12:05', 0, '', 1, 0, 0, 8, 0);
+            INSERT INTO Stores (StoreCode) VALUES (93);
+            INSERT INTO BillLines VALUES (93, '2014-11-28', 'T', 5, 1, 'Tea', 1, 8, 0, 0, 8);
+            INSERT INTO BillPayments VALUES (93, '2014-11-28', 'T', 5, 1, 'Cash', 8);")
 
         Assert.EndsWith(" - Error For GalveLia : Payment", Print(93, 4, "BillCopy", Nothing))
         Assert.Equal("No customer 999 - ssp_GetCustomerDetails4PrintOut - Error For GalveLia : Payment", Print(93, 3, "BillCopy", Nothing))
+        Assert.Equal("1", Print(93, 5, "Bill", Nothing))
     End Sub
 
 End Class

@@ -25,8 +25,8 @@ Public Class GalveLia
     Private Print_Mode As String
 
     ''' <summary>
-    ''' Stays "1" on success. A failure replaces it with the error text, so callers must test for
-    ''' "1" rather than catch exceptions.
+    ''' Each print resets it to "1", which it stays on success. A failure replaces it with the
+    ''' error text, so callers must test for "1" rather than catch exceptions.
     ''' </summary>
     Private PrintResult As String = "1"
     Private Con As System.Data.Common.DbConnection
@@ -79,6 +79,7 @@ Public Class GalveLia
         Dim strResult As String
 
 
+        PrintResult = "1"
         Try
             ' paramkey names the current step so the error text says where the receipt failed.
             ' Update it when adding steps.
