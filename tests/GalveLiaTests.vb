@@ -29,14 +29,13 @@ Public Class GalveLiaTests
     End Sub
 
     Private Function Print(ByVal storeCode As Integer, ByVal number As Integer, ByVal type As String, ByRef text As String) As Object
-        Dim frmt = Me.Frmt
-        frmt.StoreCode = storeCode
-        frmt.TransactionDate = #11/28/2014#
-        frmt.TransactionSeries = "T"
-        frmt.TransactionNumber = number
-        frmt.FilePath = FilePath
-        frmt.Type = type
-        Dim result = frmt.CreatePrint()
+        Frmt.StoreCode = storeCode
+        Frmt.TransactionDate = #11/28/2014#
+        Frmt.TransactionSeries = "T"
+        Frmt.TransactionNumber = number
+        Frmt.FilePath = FilePath
+        Frmt.Type = type
+        Dim result = Frmt.CreatePrint()
         If result = "1" Then text = File.ReadAllText(FilePath & "\T" & number & ".txt")
         Return result
     End Function
