@@ -60,9 +60,9 @@ Public Class GalveLia
         Dim paramHash As System.Collections.Hashtable
         Dim xmlDocBalCredArray As New XmlDocument
         Dim rod As Double = 0
-        ' Used as the paper width in characters. Centring, the dash rules and the Left truncations
+        ' The paper width in characters. Centring, the dash rules and the Left truncations
         ' all depend on it.
-        Dim terminalNo As Integer = 44
+        Dim paperWidth As Integer = 44
         Dim billCustnode As XmlNode
         Dim point As Object
         Dim storeNode As XmlNode
@@ -166,19 +166,19 @@ Public Class GalveLia
             End If
             ' Centring: pad to half the width plus half the text. A length of 11 gives 22 + 5.5,
             ' which rounds to 28, so 17 spaces come first. Text longer than 44 is not cut.
-            fw.WriteLine(Trim(STitle1).PadLeft(terminalNo / 2 + STitle1.Length / 2))
+            fw.WriteLine(Trim(STitle1).PadLeft(paperWidth / 2 + STitle1.Length / 2))
 
             paramkey = "Address"
             sb = New System.Text.StringBuilder
             If Not storeNode.Attributes("Address1").Value Is Nothing AndAlso storeNode.Attributes("Address1").Value <> "" Then
-                fw.WriteLine(Trim(storeNode.Attributes("Address1").Value).PadLeft(terminalNo / 2 + storeNode.Attributes("Address1").Value.Length / 2))
+                fw.WriteLine(Trim(storeNode.Attributes("Address1").Value).PadLeft(paperWidth / 2 + storeNode.Attributes("Address1").Value.Length / 2))
             End If
             If Not storeNode.Attributes("Address2").Value Is Nothing AndAlso storeNode.Attributes("Address2").Value <> "" Then
-                fw.WriteLine(Trim(storeNode.Attributes("Address2").Value).PadLeft(terminalNo / 2 + storeNode.Attributes("Address2").Value.Length / 2))
+                fw.WriteLine(Trim(storeNode.Attributes("Address2").Value).PadLeft(paperWidth / 2 + storeNode.Attributes("Address2").Value.Length / 2))
             End If
             If Not storeNode.Attributes("Address3").Value Is Nothing AndAlso storeNode.Attributes("Address3").Value <> "" Then
 
-                fw.WriteLine(Trim(storeNode.Attributes("Address3").Value).PadLeft(terminalNo / 2 + storeNode.Attributes("Address3").Value.Length / 2))
+                fw.WriteLine(Trim(storeNode.Attributes("Address3").Value).PadLeft(paperWidth / 2 + storeNode.Attributes("Address3").Value.Length / 2))
             End If
             sb = New System.Text.StringBuilder
 
@@ -191,16 +191,16 @@ Public Class GalveLia
                 sb.Append(" " & storeNode.Attributes("Pincode").Value)
             End If
             ' This line is always written. With no city and no pincode it is 22 spaces.
-            fw.WriteLine(Trim(sb.ToString).PadLeft(terminalNo / 2 + sb.Length / 2))
+            fw.WriteLine(Trim(sb.ToString).PadLeft(paperWidth / 2 + sb.Length / 2))
 
             paramkey = "PH: "
             If Not storeNode.Attributes("LandLine").Value Is Nothing AndAlso storeNode.Attributes("LandLine").Value <> "" Then
                 sPhone = "PH: " & storeNode.Attributes("LandLine").Value
-                fw.WriteLine(Trim(sPhone).PadLeft(terminalNo / 2 + sPhone.Length / 2))
+                fw.WriteLine(Trim(sPhone).PadLeft(paperWidth / 2 + sPhone.Length / 2))
             End If
             If Not storeNode.Attributes("TINNumber").Value Is Nothing AndAlso storeNode.Attributes("TINNumber").Value <> "" Then
                 sTin = "TinNo: " & storeNode.Attributes("TINNumber").Value
-                fw.WriteLine(Trim(sTin).PadLeft(terminalNo / 2 + sTin.Length / 2))
+                fw.WriteLine(Trim(sTin).PadLeft(paperWidth / 2 + sTin.Length / 2))
             End If
 
             ' An empty store option falls back to "INVOICE".
@@ -216,7 +216,7 @@ Public Class GalveLia
                 strBillHeadingTitle = strBillHeadingTitle.ToUpper
             End If
 
-            fw.WriteLine(Trim(strBillHeadingTitle).PadLeft(terminalNo / 2 + strBillHeadingTitle.Length / 2))
+            fw.WriteLine(Trim(strBillHeadingTitle).PadLeft(paperWidth / 2 + strBillHeadingTitle.Length / 2))
 
             sb = New System.Text.StringBuilder
             sb.Append("No        : " & billNo.PadRight(6) & "   " & ("Dt : " & CDate(bHeader.Attributes("BillDate1").Value).ToString("dd-MM-yy") & " " & bHeader.Attributes("BillTime").Value).PadLeft(16))
@@ -235,14 +235,14 @@ Public Class GalveLia
             End If
 
             If Not bHeader.Attributes("CustomerName").Value Is Nothing AndAlso bHeader.Attributes("CustomerName").Value <> "" Then
-                fw.WriteLine(Left(RTrim("Name      : " & bHeader.Attributes("CustomerName").Value), terminalNo))
+                fw.WriteLine(Left(RTrim("Name      : " & bHeader.Attributes("CustomerName").Value), paperWidth))
             End If
 
             sb = New System.Text.StringBuilder
 
             If custCode <> 0 Then
                 If Not billCustnode.Attributes("CAMobile").Value Is Nothing AndAlso billCustnode.Attributes("CAMobile").Value <> "" Then
-                    fw.WriteLine(Left(RTrim("Mobile No : " & billCustnode.Attributes("CAMobile").Value), terminalNo))
+                    fw.WriteLine(Left(RTrim("Mobile No : " & billCustnode.Attributes("CAMobile").Value), paperWidth))
                 End If
                 ' Any failure here is swallowed. point then stays Nothing and the points line is
                 ' simply left out.
@@ -264,7 +264,7 @@ Public Class GalveLia
                 End Try
             End If
 
-            For spPoint As Integer = 1 To terminalNo
+            For spPoint As Integer = 1 To paperWidth
                 fw.Write("-")
             Next
             fw.WriteLine()
@@ -275,7 +275,7 @@ Public Class GalveLia
             sText = sText & "Disc%".PadLeft(6) & " "
             sText = sText & "Amount".PadLeft(8)
             fw.WriteLine(sText)
-            For spPoint As Integer = 1 To terminalNo
+            For spPoint As Integer = 1 To paperWidth
                 fw.Write("-")
             Next
             fw.WriteLine()
@@ -301,7 +301,7 @@ Public Class GalveLia
 
                 fw.WriteLine(sb.ToString)
             Next
-            For spPoint As Integer = 1 To terminalNo
+            For spPoint As Integer = 1 To paperWidth
                 fw.Write("-")
             Next
             fw.WriteLine()
@@ -310,7 +310,7 @@ Public Class GalveLia
             sb.Append("Items : " & bHeader.Attributes("TotalItems").Value & "               Total : " & FormatNumber(dblGrossAmount.ToString(), 2, , , TriState.False).PadLeft(12))
             fw.WriteLine(sb.ToString)
 
-            For spPoint As Integer = 1 To terminalNo
+            For spPoint As Integer = 1 To paperWidth
                 fw.Write("-")
             Next
             fw.WriteLine()
@@ -332,7 +332,7 @@ Public Class GalveLia
                 fw.WriteLine(("     Avail.Points : ".PadLeft(32) & Val(point).ToString.PadLeft(12)))
             End If
             paramkey = "Payment Details"
-            fw.WriteLine(Left(RTrim("Payment Details"), terminalNo))
+            fw.WriteLine(Left(RTrim("Payment Details"), paperWidth))
             ' Only these four mode names, matched exactly, are printed. Any other payment mode is
             ' skipped.
             For Each paymentnode In paymentList
@@ -351,7 +351,7 @@ Public Class GalveLia
             Next
             paramkey = "Total Savings"
             If Not bHeader.Attributes("DiscountAmount").Value Is Nothing AndAlso bHeader.Attributes("DiscountAmount").Value <> 0 Then
-                fw.WriteLine(Left(RTrim("Today You have saved Rs." & bHeader.Attributes("DiscountAmount").Value), terminalNo))
+                fw.WriteLine(Left(RTrim("Today You have saved Rs." & bHeader.Attributes("DiscountAmount").Value), paperWidth))
             End If
 
             ' Blank lines feed the printed text past the cutter before the cut command.
