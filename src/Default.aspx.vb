@@ -19,8 +19,7 @@ Public Class WebForm1
         ' set above.
         frmt.Type = "BillCopy"
 
-        Dim str As String = CStr(frmt.CreatePrint())
-        Dim i As Integer = 1
+        frmt.CreatePrint()
     End Sub
 
 End Class

@@ -31,15 +31,13 @@ Public Class GalveLia
     Private PrintResult As String = "1"
     Private Con As System.Data.Common.DbConnection
     Private Cmd As System.Data.Common.DbCommand
-    Private ParentFolderName As String
-    Private ParamTable As System.Collections.Hashtable
 
     ''' <summary>
     ''' Exceptions raised in the body are caught and returned as text. The connection is closed on
     ''' every path.
     ''' </summary>
     Public Function CreatePrint() As Object Implements Fennoren.Shopaid.Interfaces.IBillPrint.CreatePrint
-        Dim xmlString, billNo, empNo As String
+        Dim xmlString, billNo As String
         Dim customerCode As String = ""
         Dim xmlDoc As XmlDocument
         Dim bHeader As XmlNode
@@ -53,13 +51,10 @@ Public Class GalveLia
         Dim fs As FileStream = Nothing
         Dim FileName, sText, sPhone, sTin As String
         Dim STitle1 As String = ""
-        Dim punch As String = ""
         Dim sb As System.Text.StringBuilder
         Dim custCode As Integer
         Dim paramkey As String = ""
         Dim paramHash As System.Collections.Hashtable
-        Dim xmlDocBalCredArray As New XmlDocument
-        Dim rod As Double = 0
         ' The paper width in characters. Centring, the dash rules and the Left truncations
         ' all depend on it.
         Dim paperWidth As Integer = 44
@@ -72,7 +67,6 @@ Public Class GalveLia
         Dim customerXMLSTR As String
         Dim xmlDocCust As XmlDocument
         Dim dblCareDiscountAmount As Double = 0.0
-        Dim BillCustomerCode As Integer = 0
         Dim intCount As Integer
         Dim setBillDiscountStatus As Boolean = False
         Dim dblGrossAmount As Double
@@ -87,7 +81,6 @@ Public Class GalveLia
             If Not Directory.Exists(Print_FilePath) Then
                 Directory.CreateDirectory(Print_FilePath)
             End If
-            empNo = Print_StoreCode
             Con = Fennoren.Web.Help.Helper.GetConnection
             If Con.State <> ConnectionState.Open Then Con.Open()
             paramHash = New System.Collections.Hashtable
