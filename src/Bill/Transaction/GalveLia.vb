@@ -300,7 +300,7 @@ Public Class GalveLia
             fw.WriteLine()
 
             sb = New System.Text.StringBuilder
-            sb.Append("Items : " & bHeader.Attributes("TotalItems").Value & "               Total : " & FormatNumber(dblGrossAmount.ToString(), 2, , , TriState.False).PadLeft(12))
+            sb.Append("Items : " & bHeader.Attributes("TotalItems").Value & "               Total : " & FormatNumber(dblGrossAmount, 2, , , TriState.False).PadLeft(12))
             fw.WriteLine(sb.ToString)
 
             For spPoint As Integer = 1 To paperWidth
@@ -314,11 +314,11 @@ Public Class GalveLia
                 fw.WriteLine(("       Discount : ".PadLeft(32) & bHeader.Attributes("DiscountAmount").Value.PadLeft(12)))
             End If
             If Not bHeader.Attributes("ROD").Value Is Nothing AndAlso bHeader.Attributes("ROD").Value <> 0 Then
-                fw.WriteLine(("            ROD : ".PadLeft(32) & bHeader.Attributes("ROD").Value.ToString.PadLeft(12)))
+                fw.WriteLine(("            ROD : ".PadLeft(32) & bHeader.Attributes("ROD").Value.PadLeft(12)))
             End If
-            fw.WriteLine(("Amount Received : ".PadLeft(32) & bHeader.Attributes("BillAmount").Value.ToString.PadLeft(12)))
+            fw.WriteLine(("Amount Received : ".PadLeft(32) & bHeader.Attributes("BillAmount").Value.PadLeft(12)))
             If Not bHeader.Attributes("BalancePaid").Value Is Nothing AndAlso bHeader.Attributes("BalancePaid").Value <> 0 Then
-                fw.WriteLine(("  Balance Given : ".PadLeft(32) & bHeader.Attributes("BalancePaid").Value.ToString.PadLeft(12)))
+                fw.WriteLine(("  Balance Given : ".PadLeft(32) & bHeader.Attributes("BalancePaid").Value.PadLeft(12)))
             End If
             ' Printed only when the lookup returned a non-zero balance.
             If Not point Is Nothing AndAlso point <> 0 Then
@@ -330,16 +330,16 @@ Public Class GalveLia
             ' skipped.
             For Each paymentnode In paymentList
                 If paymentnode.Attributes("PaymentMode").Value = "Cash" Then
-                    fw.WriteLine(("       Cash : ".PadLeft(32) & FormatNumber(paymentnode.Attributes("Amount").Value, 2, , , TriState.False).ToString.PadLeft(12)))
+                    fw.WriteLine(("       Cash : ".PadLeft(32) & FormatNumber(paymentnode.Attributes("Amount").Value, 2, , , TriState.False).PadLeft(12)))
                 End If
                 If paymentnode.Attributes("PaymentMode").Value = "Credit" Then
-                    fw.WriteLine(("     Credit : ".PadLeft(32) & FormatNumber(paymentnode.Attributes("Amount").Value, 2, , , TriState.False).ToString.PadLeft(12)))
+                    fw.WriteLine(("     Credit : ".PadLeft(32) & FormatNumber(paymentnode.Attributes("Amount").Value, 2, , , TriState.False).PadLeft(12)))
                 End If
                 If paymentnode.Attributes("PaymentMode").Value = "CreditCard" Then
-                    fw.WriteLine(("Credit Card : ".PadLeft(32) & FormatNumber(paymentnode.Attributes("Amount").Value, 2, , , TriState.False).ToString.PadLeft(12)))
+                    fw.WriteLine(("Credit Card : ".PadLeft(32) & FormatNumber(paymentnode.Attributes("Amount").Value, 2, , , TriState.False).PadLeft(12)))
                 End If
                 If paymentnode.Attributes("PaymentMode").Value = "Points" Then
-                    fw.WriteLine(("     Points : ".PadLeft(32) & FormatNumber(paymentnode.Attributes("Amount").Value, 2, , , TriState.False).ToString.PadLeft(12)))
+                    fw.WriteLine(("     Points : ".PadLeft(32) & FormatNumber(paymentnode.Attributes("Amount").Value, 2, , , TriState.False).PadLeft(12)))
                 End If
             Next
             paramkey = "Total Savings"
